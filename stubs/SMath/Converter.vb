@@ -39,7 +39,7 @@ Namespace Math
         End Function
 
         Friend Shared Function FromNumber(value As Double) As Term
-            Return New Term(value.ToString("R", CultureInfo.InvariantCulture).Replace("."c, Manager.GlobalParams.DecimalSymbol), TermType.Operand, 0)
+            Return New Term(value.ToString(CultureInfo.InvariantCulture).Replace("."c, Manager.GlobalParams.DecimalSymbol), TermType.Operand, 0)
         End Function
 
         ' Sums of products of unary minus, powers and primaries: numbers, text, names, calls
