@@ -19,9 +19,9 @@ Public Module Program
                 store(line.Substring(0, assignment).Trim()) = Decision.Preprocessing(Converter.ToTerms(line.Substring(assignment + 2)), store)
                 Continue For
             End If
-            Dim terms = Converter.ToTerms(line)
             Dim result As Term() = Nothing
             Try
+                Dim terms = Converter.ToTerms(line)
                 If plugin.ExpressionEvaluation(terms.Last(), Arguments(terms), store, result) Then
                     Console.WriteLine(line & " = " & Converter.ToStringStandard(result))
                 Else
