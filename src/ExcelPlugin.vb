@@ -106,8 +106,8 @@ Public Class ExcelPlugin
         End If
 
         Dim returted As String
+        Dim appExcel As Excel.Application = Nothing
         Try
-            Dim appExcel As Excel.Application
         Dim wb As Excel.Workbook
             If connect = "yes" Then
                 ' BindToMoniker on the file path yields the workbook object; the Application is
@@ -169,6 +169,11 @@ Public Class ExcelPlugin
             appExcel = Nothing
             returted = "1"
         Catch all As Exception
+            ' The Excel started here, or one that is to be quit anyway, is quit without saving.
+            If appExcel IsNot Nothing AndAlso (connect <> "yes" Or quit = "yes") Then
+                appExcel.DisplayAlerts = False
+                appExcel.Quit()
+            End If
             returted = "0"
         End Try
 
@@ -181,8 +186,8 @@ Public Class ExcelPlugin
             Throw New Exception(lang(2))
         End If
 
+        Dim appExcel As Excel.Application = Nothing
         Try
-        Dim appExcel As Excel.Application
         Dim wb As Excel.Workbook
             If connect = "yes" Then
                 wb = DirectCast(Marshal.BindToMoniker(fileName), Excel.Workbook)
@@ -249,10 +254,10 @@ Public Class ExcelPlugin
                     If tmp = Nothing Then
                         stringa(iCell) = "0"
                     ElseIf excelCurrentRange(Icol + 1, Irow + 1).Value.GetType() Is GetType(Double) Then
-                        dblVal = excelCurrentRange(Icol + 1, Irow + 1).Value.ToString
-                        ' Double.ToString follows the current culture. The exponent is rewritten
-                        ' into SMath syntax, e.g. 1.5E-05 becomes 1.5*10^-05 (with the decimal
-                        ' symbol swapped in).
+                        dblVal = CDbl(excelCurrentRange(Icol + 1, Irow + 1).Value).ToString(CultureInfo.InvariantCulture)
+                        ' The number is written with a "." whatever the culture. The exponent is
+                        ' rewritten into SMath syntax, e.g. 1.5E-05 becomes 1.5*10^-05 (with the
+                        ' decimal symbol swapped in).
                         dblVal = dblVal.Replace("."c, GlobalParams.DecimalSymbol)
                         dblVal = dblVal.Replace("E-", "*10^-")
                         dblVal = dblVal.Replace("E+", "*10^")
@@ -299,8 +304,11 @@ Public Class ExcelPlugin
             appExcel = Nothing
         Return terms
         Catch all As Exception
-            Dim terms As New List(Of Term)
-        Return terms
+            If appExcel IsNot Nothing AndAlso quit = "yes" Then
+                appExcel.DisplayAlerts = False
+                appExcel.Quit()
+            End If
+            Throw
         End Try
 
 
@@ -313,8 +321,8 @@ Public Class ExcelPlugin
         End If
 
         Dim returted As String
+        Dim appExcel As Excel.Application = Nothing
         Try
-            Dim appExcel As Excel.Application
         Dim wb As Excel.Workbook
             If connect = "yes" Then
                 wb = DirectCast(Marshal.BindToMoniker(fileName), Excel.Workbook)
@@ -398,6 +406,10 @@ Public Class ExcelPlugin
             returted = "1"
         Catch all As Exception
             Dim termsTmp As New List(Of Term)
+            If appExcel IsNot Nothing AndAlso quit = "yes" Then
+                appExcel.DisplayAlerts = False
+                appExcel.Quit()
+            End If
             returted = "0"
         End Try
 
@@ -486,9 +498,9 @@ Public Class ExcelPlugin
                         irow = (i - Fix(i / nCol) * nCol)
                         icol = Fix(i / nCol)
 
-                        ' Items that parse as Double (current culture) are written as numbers and
-                        ' the rest as text.
-                        arrayNumber = Double.TryParse(valueArray(i), oneNumberValue)
+                        ' Items that parse as Double (with a ".", whatever the culture) are written
+                        ' as numbers and the rest as text.
+                        arrayNumber = Double.TryParse(valueArray(i), NumberStyles.Float, CultureInfo.InvariantCulture, oneNumberValue)
                         If arrayNumber Then
                             valueIN(icol, irow) = oneNumberValue
                         Else
@@ -502,7 +514,7 @@ Public Class ExcelPlugin
             Else
                 ReDim valueIN(0, 0)
                 Dim oneNumberValue As Double
-                arrayNumber = Double.TryParse(valueArray(0), oneNumberValue)
+                arrayNumber = Double.TryParse(valueArray(0), NumberStyles.Float, CultureInfo.InvariantCulture, oneNumberValue)
                 If arrayNumber Then
                     valueIN(0, 0) = oneNumberValue
                 Else
@@ -616,7 +628,7 @@ Public Class ExcelPlugin
                         irow = (i - Fix(i / nCol) * nCol)
                         icol = Fix(i / nCol)
 
-                        arrayNumber = Double.TryParse(valueArray(i), oneNumberValue)
+                        arrayNumber = Double.TryParse(valueArray(i), NumberStyles.Float, CultureInfo.InvariantCulture, oneNumberValue)
                         If arrayNumber Then
                             valueIN(icol, irow) = oneNumberValue
                         Else
@@ -630,7 +642,7 @@ Public Class ExcelPlugin
             Else
                 ReDim valueIN(0, 0)
                 Dim oneNumberValue As Double
-                arrayNumber = Double.TryParse(valueArray(0), oneNumberValue)
+                arrayNumber = Double.TryParse(valueArray(0), NumberStyles.Float, CultureInfo.InvariantCulture, oneNumberValue)
                 If arrayNumber Then
                     valueIN(0, 0) = oneNumberValue
                 Else
@@ -644,7 +656,9 @@ Public Class ExcelPlugin
             rangeOUT = rangeOUT.Replace("""", "")
 
             'writing of value in
-            excel_in(connect, save, "no", fileOUTname, sheetOUTname, cellIN, valueIN)
+            If excel_in(connect, save, "no", fileOUTname, sheetOUTname, cellIN, valueIN) = "0" Then
+                Throw New Exception("Unable to write the input value.")
+            End If
             'reading of value OUT
             Dim lstring As New List(Of Term)
             ' excel_in was called with quit "no", so Excel stays open. Connecting with "yes" binds

@@ -42,6 +42,13 @@ Public Class RuleTests
     End Sub
 
     <Theory>
+    <InlineData("excel_out(f, ""Nope"", ""A1"")", "No worksheet found by specified name or id.")>
+    <InlineData("excel_IO(""no"", ""yes"", f, ""Nope"", ""A1"", 1, ""A1"")", "Unable to write the input value.")>
+    Public Sub FailureThrowsItsMessage(line As String, message As String)
+        Assert.Equal(message, Assert.Throws(Of Exception)(Function() Evaluate(line)).Message)
+    End Sub
+
+    <Theory>
     <InlineData("excel_in(f, 1, ""A1"")")>
     <InlineData("excel_out(f, 1, ""A1"", 1)")>
     <InlineData("excel_IO(""no"", ""yes"", f, 1, ""A1"", 1)")>
@@ -53,5 +60,18 @@ Public Class RuleTests
     <Fact>
     Public Sub ExcelOutReadsEmptyZeroTextAndSmallNumbers()
         Assert.Equal("mat(0,0,""text"",1.5E-05,1,4)", Evaluate("excel_out(f, ""Data"", ""A1:D1"")"))
+    End Sub
+
+    <Fact>
+    Public Sub NumbersKeepTheirPointUnderACommaCulture()
+        Dim culture = CultureInfo.CurrentCulture
+        CultureInfo.CurrentCulture = New CultureInfo("de-DE")
+        Try
+            Assert.Equal("1", Evaluate("excel_in(f, 2, ""A2"", mat(1.5,2.25,1,2))"))
+            Assert.Equal("1", Evaluate("excel_in(f, 2, ""A3"", 0.5)"))
+            Assert.Equal("mat(1.5,2.25,0.5,0,2,2)", Evaluate("excel_out(f, 2, ""A2:B3"")"))
+        Finally
+            CultureInfo.CurrentCulture = culture
+        End Try
     End Sub
 End Class
