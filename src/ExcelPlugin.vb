@@ -11,7 +11,7 @@ Public Class ExcelPlugin
     Implements SMath.Math.IPluginLowLevelEvaluation
 
     Private termInfos As TermInfo()
-    Private asseblyInfos As AssemblyInfo()
+    Private assemblyInfos As AssemblyInfo()
 
     Private lang() As String = { _
                 "('fileName', 'sheetName', 'row', 'column') - Imports data from the Excel cell.", _
@@ -24,7 +24,7 @@ Public Class ExcelPlugin
 
     ReadOnly Property Dependences() As AssemblyInfo() Implements IPluginBase.Dependences
         Get
-            Return asseblyInfos
+            Return assemblyInfos
         End Get
     End Property
     Public Sub Initialize() Implements IPluginBase.Initialize
@@ -65,7 +65,7 @@ Public Class ExcelPlugin
                 New ArgumentInfo() {} _
             ) _
         }
-        asseblyInfos = New AssemblyInfo() { _
+        assemblyInfos = New AssemblyInfo() { _
             New AssemblyInfo("Smath Studio", New Version(0, 97), New Guid("a37cba83-b69c-4c71-9992-55ff666763bd")) _
             }
 
@@ -105,7 +105,7 @@ Public Class ExcelPlugin
             Throw New Exception(lang(2))
         End If
 
-        Dim returted As String
+        Dim returned As String
         Dim appExcel As Excel.Application = Nothing
         Try
         Dim wb As Excel.Workbook
@@ -167,17 +167,17 @@ Public Class ExcelPlugin
                 appExcel.Quit()
             End If
             appExcel = Nothing
-            returted = "1"
+            returned = "1"
         Catch all As Exception
             ' The Excel started here, or one that is to be quit anyway, is quit without saving.
             If appExcel IsNot Nothing AndAlso (connect <> "yes" Or quit = "yes") Then
                 appExcel.DisplayAlerts = False
                 appExcel.Quit()
             End If
-            returted = "0"
+            returned = "0"
         End Try
 
-        Return returted
+        Return returned
     End Function
 
     Private Function excel_out(ByVal connect As String, ByVal save As String, ByVal quit As String, ByVal fileName As String, ByVal sheetName As String, ByVal rangeOUT As String) As List(Of Term)
@@ -320,7 +320,7 @@ Public Class ExcelPlugin
             Throw New Exception(lang(2))
         End If
 
-        Dim returted As String
+        Dim returned As String
         Dim appExcel As Excel.Application = Nothing
         Try
         Dim wb As Excel.Workbook
@@ -403,17 +403,17 @@ Public Class ExcelPlugin
             End If
 
             appExcel = Nothing
-            returted = "1"
+            returned = "1"
         Catch all As Exception
             Dim termsTmp As New List(Of Term)
             If appExcel IsNot Nothing AndAlso quit = "yes" Then
                 appExcel.DisplayAlerts = False
                 appExcel.Quit()
             End If
-            returted = "0"
+            returned = "0"
         End Try
 
-        Return returted
+        Return returned
     End Function
 
 #Region " Evaluation of external functions "
