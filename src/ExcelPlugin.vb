@@ -242,19 +242,18 @@ Public Class ExcelPlugin
                 ' enumeration yields more than Rows.Count*Columns.Count cells.
                 If (iCell < nCelle) Then
 
-                    ' The names are swapped: Icol is the row index and Irow the column offset, so
-                    ' cells are read row by row whatever order For Each visits them in. Example: 3
-                    ' columns, iCell=5 gives Icol=1, Irow=2, which is cell (2,3).
-                    Irow = (iCell - Fix(iCell / ContColRange) * ContColRange)
-                    Icol = Fix(iCell / ContColRange)
+                    ' Cells are read row by row from iCell, whatever order For Each visits them in.
+                    ' Example: 3 columns, iCell=5 gives Irow=1, Icol=2, which is cell (2,3).
+                    Icol = (iCell - Fix(iCell / ContColRange) * ContColRange)
+                    Irow = Fix(iCell / ContColRange)
 
-                    Dim tmp As Object = excelCurrentRange(Icol + 1, Irow + 1).Value
+                    Dim tmp As Object = excelCurrentRange(Irow + 1, Icol + 1).Value
                     ' VB compares Object with Nothing by value, so an empty cell, a numeric 0 and
                     ' empty text all land here as "0".
                     If tmp = Nothing Then
                         stringa(iCell) = "0"
-                    ElseIf excelCurrentRange(Icol + 1, Irow + 1).Value.GetType() Is GetType(Double) Then
-                        dblVal = CDbl(excelCurrentRange(Icol + 1, Irow + 1).Value).ToString(CultureInfo.InvariantCulture)
+                    ElseIf excelCurrentRange(Irow + 1, Icol + 1).Value.GetType() Is GetType(Double) Then
+                        dblVal = CDbl(excelCurrentRange(Irow + 1, Icol + 1).Value).ToString(CultureInfo.InvariantCulture)
                         ' The number is written with a "." whatever the culture. The exponent is
                         ' rewritten into SMath syntax, e.g. 1.5E-05 becomes 1.5*10^-05 (with the
                         ' decimal symbol swapped in).
@@ -263,7 +262,7 @@ Public Class ExcelPlugin
                         dblVal = dblVal.Replace("E+", "*10^")
                         stringa(iCell) = dblVal
                 Else
-                        dblVal = excelCurrentRange(Icol + 1, Irow + 1).Value.ToString
+                        dblVal = excelCurrentRange(Irow + 1, Icol + 1).Value.ToString
                         If dblVal = "" Then
                             dblVal = "0"
                         Else
@@ -493,18 +492,18 @@ Public Class ExcelPlugin
                 For Each oneValue In valueArray
                     If (i < valueArray.Length - 2) Then
 
-                        ' As in excel_out, icol is the row and irow the column, so the flat list
-                        ' fills row by row. Example: nCol=2, i=3 gives valueIN(1,1).
-                        irow = (i - Fix(i / nCol) * nCol)
-                        icol = Fix(i / nCol)
+                        ' As in excel_out, the flat list fills row by row. Example: nCol=2, i=3 gives
+                        ' valueIN(1,1).
+                        icol = (i - Fix(i / nCol) * nCol)
+                        irow = Fix(i / nCol)
 
                         ' Items that parse as Double (with a ".", whatever the culture) are written
                         ' as numbers and the rest as text.
                         arrayNumber = Double.TryParse(valueArray(i), NumberStyles.Float, CultureInfo.InvariantCulture, oneNumberValue)
                         If arrayNumber Then
-                            valueIN(icol, irow) = oneNumberValue
+                            valueIN(irow, icol) = oneNumberValue
                         Else
-                            valueIN(icol, irow) = valueArray(i)
+                            valueIN(irow, icol) = valueArray(i)
                         End If
 
                         i += 1
@@ -623,16 +622,15 @@ Public Class ExcelPlugin
                 For Each oneValue In valueArray
                     If (i < valueArray.Length - 2) Then
 
-                        ' Same row-by-row mapping as in the excel_in branch: icol is the row, irow
-                        ' the column.
-                        irow = (i - Fix(i / nCol) * nCol)
-                        icol = Fix(i / nCol)
+                        ' Same row-by-row mapping as in the excel_in branch.
+                        icol = (i - Fix(i / nCol) * nCol)
+                        irow = Fix(i / nCol)
 
                         arrayNumber = Double.TryParse(valueArray(i), NumberStyles.Float, CultureInfo.InvariantCulture, oneNumberValue)
                         If arrayNumber Then
-                            valueIN(icol, irow) = oneNumberValue
+                            valueIN(irow, icol) = oneNumberValue
                         Else
-                            valueIN(icol, irow) = valueArray(i)
+                            valueIN(irow, icol) = valueArray(i)
                         End If
 
                         i += 1
