@@ -288,7 +288,7 @@ Public Class ExcelPlugin
 
             terms.AddRange(Converter.ToTerms(ContRowRange.ToString))
             terms.AddRange(Converter.ToTerms(ContColRange.ToString))
-            terms.Add(New Term(Functions.Mat, TermType.Function, 2 + ContColRange * ContRowRange))
+            terms.Add(New Term(Functions.Mat, TermType.Function, 2 + nCelle))
 
             If save = "yes" Then
                 wb.Save()
@@ -404,7 +404,6 @@ Public Class ExcelPlugin
             appExcel = Nothing
             returned = "1"
         Catch all As Exception
-            Dim termsTmp As New List(Of Term)
             If appExcel IsNot Nothing AndAlso quit = "yes" Then
                 appExcel.DisplayAlerts = False
                 appExcel.Quit()
@@ -545,17 +544,17 @@ Public Class ExcelPlugin
             rangeOUT = Converter.ToStringStandard(args(2))
             rangeOUT = rangeOUT.Replace("""", "")
 
-            Dim lstring As New List(Of Term)
-            lstring = (excel_out(connect, save, quit, fileName, sheetName, rangeOUT))
+            Dim terms As List(Of Term)
+            terms = excel_out(connect, save, quit, fileName, sheetName, rangeOUT)
             Dim nCont As Integer
-            nCont = lstring.Count
+            nCont = terms.Count
 
             ' A 1x1 range holding a simple value yields exactly 4 terms (value, 1, 1, mat), so
             ' only the value is returned instead of a 1x1 matrix.
             If nCont > 4 Then
-                result = Decision.Preprocessing(lstring.ToArray, store)
+                result = Decision.Preprocessing(terms.ToArray, store)
             Else
-                result = New Term() {lstring(0)}
+                result = New Term() {terms(0)}
             End If
             Return True
 
@@ -658,18 +657,18 @@ Public Class ExcelPlugin
                 Throw New Exception("Unable to write the input value.")
             End If
             'reading of value OUT
-            Dim lstring As New List(Of Term)
+            Dim terms As List(Of Term)
             ' excel_in was called with quit "no", so Excel stays open. Connecting with "yes" binds
             ' to that same open workbook and reads results recalculated from the new input. Since
             ' save is always "no", the input is never saved, and it is dropped if quit is "yes".
-            lstring = (excel_out("yes", save, quit, fileOUTname, sheetOUTname, rangeOUT))
+            terms = excel_out("yes", save, quit, fileOUTname, sheetOUTname, rangeOUT)
             Dim nCont As Integer
-            nCont = lstring.Count
+            nCont = terms.Count
 
             If nCont > 4 Then
-                result = Decision.Preprocessing(lstring.ToArray, store)
+                result = Decision.Preprocessing(terms.ToArray, store)
             Else
-                result = New Term() {lstring(0)}
+                result = New Term() {terms(0)}
             End If
             Return True
 
